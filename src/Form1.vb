@@ -108,9 +108,9 @@ Public Class Form1
                     While status = "" And retries < 3
                         Try
                             If linklocal = True Then
-                                status = dl.DownloadString("http://169.254.10.10/status.xml")
+                                status = dl.DownloadString("http://" & My.Settings.DeviceLinkLocalAddress & "/status.xml")
                             ElseIf network = True Then
-                                status = dl.DownloadString("http://10.10.10.10/status.xml")
+                                status = dl.DownloadString("http://" & My.Settings.DeviceAddress & "/status.xml")
                             End If
                         Catch ex As Exception
                             If ex.Message.Contains("404") = True Then
@@ -122,10 +122,10 @@ Public Class Form1
                     End While
 
                     If status = "" Then
-                        ' This probe always uses 10.10.10.10. A non-empty reply treats the device
+                        ' This probe always uses DeviceAddress. A non-empty reply treats the device
                         ' as undetected. An exception here goes to the outer Catch and is shown as
                         ' "Error: ".
-                        If (dl.DownloadString("http://10.10.10.10/mpfsupload") = "") = False Then
+                        If (dl.DownloadString("http://" & My.Settings.DeviceAddress & "/mpfsupload") = "") = False Then
                             status = "Undetected"
                         Else
                             setText(lblStatus, "Error: Unable to detect firmware version.")
@@ -142,9 +142,9 @@ Public Class Form1
                     While pageText = "" And retries < 3
                         Try
                             If linklocal = True Then
-                                pageText = dl.DownloadString("http://169.254.10.10/index.html")
+                                pageText = dl.DownloadString("http://" & My.Settings.DeviceLinkLocalAddress & "/index.html")
                             ElseIf network = True Then
-                                pageText = dl.DownloadString("http://10.10.10.10/index.html")
+                                pageText = dl.DownloadString("http://" & My.Settings.DeviceAddress & "/index.html")
                             End If
                         Catch ex As Exception
                             If ex.Message.Contains("404") = True Then
@@ -222,9 +222,9 @@ Public Class Form1
                         If linklocal = True Then
                             ' WebClient.UploadFile sends the file as a multipart POST. An
                             ' exception here is outside the inner Try and goes to the outer Catch.
-                            ret = dl.UploadFile("http://169.254.10.10/mpfsupload", webfile)
+                            ret = dl.UploadFile("http://" & My.Settings.DeviceLinkLocalAddress & "/mpfsupload", webfile)
                         ElseIf network = True Then
-                            ret = dl.UploadFile("http://10.10.10.10/mpfsupload", webfile)
+                            ret = dl.UploadFile("http://" & My.Settings.DeviceAddress & "/mpfsupload", webfile)
                         End If
 
                         retries = 0
@@ -261,9 +261,9 @@ Public Class Form1
                                     Dim ret() As Byte = New Byte() {}
 
                                     If linklocal = True Then
-                                        ret = dl.UploadFile("http://169.254.10.10/fwupload", fwfileg)
+                                        ret = dl.UploadFile("http://" & My.Settings.DeviceLinkLocalAddress & "/fwupload", fwfileg)
                                     ElseIf network = True Then
-                                        ret = dl.UploadFile("http://10.10.10.10/fwupload", fwfileg)
+                                        ret = dl.UploadFile("http://" & My.Settings.DeviceAddress & "/fwupload", fwfileg)
                                     End If
                                     ' The expected reply text includes the trailing period.
                                     If System.Text.Encoding.ASCII.GetString(ret).Contains("Firmware Upload Successful.") = True Then
@@ -274,9 +274,9 @@ Public Class Form1
                                         ' update.
                                         Try
                                             If linklocal = True Then
-                                                dl.OpenRead("http://169.254.10.10/fwreset")
+                                                dl.OpenRead("http://" & My.Settings.DeviceLinkLocalAddress & "/fwreset")
                                             ElseIf network = True Then
-                                                dl.OpenRead("http://10.10.10.10/fwreset")
+                                                dl.OpenRead("http://" & My.Settings.DeviceAddress & "/fwreset")
                                             End If
                                         Catch ex As Exception
 
@@ -309,18 +309,18 @@ Public Class Form1
                                     Dim ret() As Byte = New Byte() {}
 
                                     If linklocal = True Then
-                                        ret = dl.UploadFile("http://169.254.10.10/fwupload", fwfileb)
+                                        ret = dl.UploadFile("http://" & My.Settings.DeviceLinkLocalAddress & "/fwupload", fwfileb)
                                     ElseIf network = True Then
-                                        ret = dl.UploadFile("http://10.10.10.10/fwupload", fwfileb)
+                                        ret = dl.UploadFile("http://" & My.Settings.DeviceAddress & "/fwupload", fwfileb)
                                     End If
                                     If System.Text.Encoding.ASCII.GetString(ret).Contains("Firmware Upload Successful.") = True Then
                                         setText(lblStatus, "Firmware Update Successful.  Resetting Text Anywhere.  You may need to re-connect to the wireless network.")
 
                                         Try
                                             If linklocal = True Then
-                                                dl.OpenRead("http://169.254.10.10/fwreset")
+                                                dl.OpenRead("http://" & My.Settings.DeviceLinkLocalAddress & "/fwreset")
                                             ElseIf network = True Then
-                                                dl.OpenRead("http://10.10.10.10/fwreset")
+                                                dl.OpenRead("http://" & My.Settings.DeviceAddress & "/fwreset")
                                             End If
                                         Catch ex As Exception
 

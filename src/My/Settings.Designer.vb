@@ -43,6 +43,24 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("10.10.10.10")>  _
+        Public ReadOnly Property DeviceAddress() As String
+            Get
+                Return CType(Me("DeviceAddress"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("169.254.10.10")>  _
+        Public ReadOnly Property DeviceLinkLocalAddress() As String
+            Get
+                Return CType(Me("DeviceLinkLocalAddress"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
