@@ -287,6 +287,7 @@ Public Class Form1
                                         retries = retries + 1
                                         If retries >= 3 Then
                                             setText(lblStatus, "Error: Update Failed.  Please retry.  If you continue to have problems, contact support at http://www.device-support.example")
+                                            Exit Sub
                                         End If
                                     End If
                                 End While
@@ -331,6 +332,7 @@ Public Class Form1
                                         retries = retries + 1
                                         If retries >= 3 Then
                                             setText(lblStatus, "Error: Update Failed.  Please retry.  If you continue to have problems, contact support at http://www.device-support.example")
+                                            Exit Sub
                                         End If
                                     End If
                                 End While
