@@ -59,8 +59,9 @@ Public Class Device
                     reply = If(page <> "", "MPFS Update Successful", "MPFS Update Failed")
                 Case "POST /fwupload"
                     Dim image = UploadedFile(ctx.Request)
-                    If image <> "" And Not RefuseFirmware Then PendingFirmware = image
-                    reply = If(image <> "" And Not RefuseFirmware, "Firmware Upload Successful.", "Firmware Upload Failed")
+                    Dim accepted = image <> "" And Not RefuseFirmware
+                    If accepted Then PendingFirmware = image
+                    reply = If(accepted, "Firmware Upload Successful.", "Firmware Upload Failed")
                 Case "GET /fwreset"
                     If PendingFirmware IsNot Nothing Then Firmware = PendingFirmware.Trim()
                     PendingFirmware = Nothing
