@@ -62,20 +62,16 @@ Public Class UpdaterTests
         Return device.Received.FindAll(Function(r) r = request).Count
     End Function
 
-    <Fact>
-    Public Sub StartWithAllUpdateFilesWelcomesAndEnablesUpdate()
-        ShowForm()
+    ' With all three update files the updater welcomes and enables Update; with one missing it
+    ' says so and disables Update.
+    <Theory>
+    <InlineData("", "Welcome to the Text Anywhere Update Tool.", True)>
+    <InlineData("ta539B.out", "The updater is missing the update file.", False)>
+    Public Sub StartChecksTheUpdateFiles(leaveOut As String, firstStatus As String, updateEnabled As Boolean)
+        ShowForm(leaveOut)
         WaitFor(Function() Status <> "Label1")
-        Assert.StartsWith("Welcome to the Text Anywhere Update Tool.", Status)
-        Assert.True(UpdateButton.Enabled)
-    End Sub
-
-    <Fact>
-    Public Sub StartWithAnUpdateFileMissingDisablesUpdate()
-        ShowForm("ta539B.out")
-        WaitFor(Function() Status <> "Label1")
-        Assert.StartsWith("The updater is missing the update file.", Status)
-        Assert.False(UpdateButton.Enabled)
+        Assert.StartsWith(firstStatus, Status)
+        Assert.Equal(updateEnabled, UpdateButton.Enabled)
     End Sub
 
     <Fact>
@@ -89,18 +85,14 @@ Public Class UpdaterTests
         Assert.StartsWith("Your Text Anywhere is now up to date.", Status)
     End Sub
 
-    <Fact>
-    Public Sub UpdateLeavesAnUpToDateDeviceAlone()
-        RunUpdate("5.40G108", "100.0.11")
+    ' An up-to-date device is left alone; a GPS unit is turned away.
+    <Theory>
+    <InlineData("5.40G108", "100.0.11", "Your Text Anywhere is now up to date.")>
+    <InlineData("5.39GPS100", "100.0.9", "This update is not valid for your version of Text Anywhere.")>
+    Public Sub UpdateUploadsNothingTo(firmware As String, interfaceVersion As String, finalStatus As String)
+        RunUpdate(firmware, interfaceVersion)
         Assert.Equal(0, Count("POST /mpfsupload") + Count("POST /fwupload") + Count("GET /fwreset"))
-        Assert.StartsWith("Your Text Anywhere is now up to date.", Status)
-    End Sub
-
-    <Fact>
-    Public Sub UpdateTurnsAwayAGpsUnit()
-        RunUpdate("5.39GPS100", "100.0.9")
-        Assert.Equal(0, Count("POST /mpfsupload") + Count("POST /fwupload") + Count("GET /fwreset"))
-        Assert.StartsWith("This update is not valid for your version of Text Anywhere.", Status)
+        Assert.StartsWith(finalStatus, Status)
     End Sub
 
     <Fact>
