@@ -216,20 +216,19 @@ Public Class Form1
                         setText(lblStatus, "The interface is up to date")
                         updated = True
                     Else
-                        setText(lblStatus, "Updating user interface.  This may take up to 60 seconds")
                         Dim ret() As Byte = New Byte() {}
-
-                        If linklocal = True Then
-                            ' WebClient.UploadFile sends the file as a multipart POST. An
-                            ' exception here is outside the inner Try and goes to the outer Catch.
-                            ret = dl.UploadFile("http://" & My.Settings.DeviceLinkLocalAddress & "/mpfsupload", webfile)
-                        ElseIf network = True Then
-                            ret = dl.UploadFile("http://" & My.Settings.DeviceAddress & "/mpfsupload", webfile)
-                        End If
 
                         retries = 0
                         Try
                             While retries < 3
+                                setText(lblStatus, "Updating user interface.  This may take up to 60 seconds")
+                                ' WebClient.UploadFile sends the file as a multipart POST, again on
+                                ' each attempt. An exception here goes to the Catch below.
+                                If linklocal = True Then
+                                    ret = dl.UploadFile("http://" & My.Settings.DeviceLinkLocalAddress & "/mpfsupload", webfile)
+                                ElseIf network = True Then
+                                    ret = dl.UploadFile("http://" & My.Settings.DeviceAddress & "/mpfsupload", webfile)
+                                End If
                                 ' Success is recognised only by this text in the ASCII-decoded
                                 ' reply.
                                 If System.Text.Encoding.ASCII.GetString(ret).Contains("MPFS Update Successful") Then
@@ -240,6 +239,7 @@ Public Class Form1
                                 End If
                                 retries += 1
                             End While
+                            If retries >= 3 Then Exit Sub
                         Catch ex As Exception
                             setText(lblStatus, "Exception loading web pages: " & ex.Message)
                             Exit Sub
@@ -247,7 +247,7 @@ Public Class Form1
 
                     End If
 
-                    If version.Contains("GPS") = False Or version.Contains("G") = False Or (status.Contains("Undetected") = True And pageText.Contains("Undetected") = True) Then
+                    If (version.Contains("GPS") = False And version.Contains("G") = True) Or (status.Contains("Undetected") = True And pageText.Contains("Undetected") = True) Then
                         updated = True
                         ' Ignores case, so "5.40g108" also counts as up to date.
                         If version.ToUpper = fwtextg.ToUpper Then
@@ -274,9 +274,9 @@ Public Class Form1
                                         ' update.
                                         Try
                                             If linklocal = True Then
-                                                dl.OpenRead("http://" & My.Settings.DeviceLinkLocalAddress & "/fwreset")
+                                                dl.OpenRead("http://" & My.Settings.DeviceLinkLocalAddress & "/fwreset").Close()
                                             ElseIf network = True Then
-                                                dl.OpenRead("http://" & My.Settings.DeviceAddress & "/fwreset")
+                                                dl.OpenRead("http://" & My.Settings.DeviceAddress & "/fwreset").Close()
                                             End If
                                         Catch ex As Exception
 
@@ -292,7 +292,8 @@ Public Class Form1
                                     End If
                                 End While
                             Catch ex As Exception
-
+                                setText(lblStatus, "Error: " & ex.Message)
+                                Exit Sub
                             End Try
                         End If
 
@@ -319,9 +320,9 @@ Public Class Form1
 
                                         Try
                                             If linklocal = True Then
-                                                dl.OpenRead("http://" & My.Settings.DeviceLinkLocalAddress & "/fwreset")
+                                                dl.OpenRead("http://" & My.Settings.DeviceLinkLocalAddress & "/fwreset").Close()
                                             ElseIf network = True Then
-                                                dl.OpenRead("http://" & My.Settings.DeviceAddress & "/fwreset")
+                                                dl.OpenRead("http://" & My.Settings.DeviceAddress & "/fwreset").Close()
                                             End If
                                         Catch ex As Exception
 
@@ -337,7 +338,8 @@ Public Class Form1
                                     End If
                                 End While
                             Catch ex As Exception
-
+                                setText(lblStatus, "Error: " & ex.Message)
+                                Exit Sub
                             End Try
                         End If
 

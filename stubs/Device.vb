@@ -9,7 +9,10 @@ Public Class Device
     Public Firmware As String
     Public IndexPage As String
     Public PendingFirmware As String
+    Public RefuseInterface As Boolean
     Public RefuseFirmware As Boolean
+    ''' <summary>Answers a firmware upload with a server error, on which WebClient throws.</summary>
+    Public FailFirmware As Boolean
     ''' <summary>Each request received, as "METHOD /path".</summary>
     Public ReadOnly Received As New List(Of String)
     Private ReadOnly listener As New Net.HttpListener
@@ -55,11 +58,13 @@ Public Class Device
                     reply = "<html><body><form method=""post"" enctype=""multipart/form-data""><input type=""file"" name=""i""><input type=""submit"" value=""Upload""></form></body></html>"
                 Case "POST /mpfsupload"
                     Dim page = UploadedFile(ctx.Request)
-                    If page <> "" Then IndexPage = page
-                    reply = If(page <> "", "MPFS Update Successful", "MPFS Update Failed")
+                    Dim accepted = page <> "" And Not RefuseInterface
+                    If accepted Then IndexPage = page
+                    reply = If(accepted, "MPFS Update Successful", "MPFS Update Failed")
                 Case "POST /fwupload"
                     Dim image = UploadedFile(ctx.Request)
-                    Dim accepted = image <> "" And Not RefuseFirmware
+                    If FailFirmware Then ctx.Response.StatusCode = 500
+                    Dim accepted = image <> "" And Not RefuseFirmware And Not FailFirmware
                     If accepted Then PendingFirmware = image
                     reply = If(accepted, "Firmware Upload Successful.", "Firmware Upload Failed")
                 Case "GET /fwreset"

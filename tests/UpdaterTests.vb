@@ -43,9 +43,9 @@ Public Class UpdaterTests
     End Property
 
     ''' <summary>Presses Update against the stand-in and waits for the worker to end.</summary>
-    Private Sub RunUpdate(firmware As String, interfaceVersion As String, Optional refuseFirmware As Boolean = False)
+    Private Sub RunUpdate(firmware As String, interfaceVersion As String, Optional fault As String = "")
         device = New DeviceStandIn.Device("TextAny1", firmware, interfaceVersion)
-        device.RefuseFirmware = refuseFirmware
+        If fault <> "" Then CallByName(device, fault, CallType.Let, True)
         device.Start("127.0.0.1:8010")
         ' The test runner doesn't hand the updater this assembly's config, so its settings are pointed
         ' at the stand-in here.
@@ -95,12 +95,17 @@ Public Class UpdaterTests
         Assert.StartsWith(finalStatus, Status)
     End Sub
 
-    <Fact>
-    Public Sub RefusedFirmwareIsTriedThreeTimesWithoutReset()
-        RunUpdate("5.39G100", "100.0.9", refuseFirmware:=True)
-        Assert.Equal(3, Count("POST /fwupload"))
+    ' A refused upload is sent three times and one that fails once; the update then stops on its
+    ' error, with no reset.
+    <Theory>
+    <InlineData("RefuseInterface", "POST /mpfsupload", 3, "Error: Interface Update Failed.")>
+    <InlineData("RefuseFirmware", "POST /fwupload", 3, "Error: Update Failed.")>
+    <InlineData("FailFirmware", "POST /fwupload", 1, "Error: ")>
+    Public Sub FailedUploadStopsWithoutReset(fault As String, upload As String, tries As Integer, finalStatus As String)
+        RunUpdate("5.39G100", "100.0.9", fault)
+        Assert.Equal(tries, Count(upload))
         Assert.Equal(0, Count("GET /fwreset"))
-        Assert.StartsWith("Error: Update Failed.", Status)
+        Assert.StartsWith(finalStatus, Status)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
