@@ -8,8 +8,8 @@ Public Class Form1
     ''' <summary>
     ''' These delegates match setEnabled and setText so Invoke can call them back on the UI thread.
     ''' </summary>
-    Public delegate Sub setEnabledDel(ByVal con As Control, ByVal en As Boolean)
-    Public delegate Sub setTextDel(ByVal con As Control, ByVal txt As String)
+    Public Delegate Sub setEnabledDel(ByVal con As Control, ByVal en As Boolean)
+    Public Delegate Sub setTextDel(ByVal con As Control, ByVal txt As String)
 
     Private mainThread As Threading.Thread
     Private running As Boolean = True
