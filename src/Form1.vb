@@ -159,9 +159,6 @@ Public Class Form1
                     Dim pageversion As String = "?"
                     Dim ssid As String = "?"
 
-                    If (status Is Nothing) = False Then
-                    End If
-
                     If status.IndexOf("<ssidname>") > 0 And status.IndexOf("</ssidname>") > 0 Then
                         ' "<ssidname>" is 10 characters, so the SSID starts 10 past the tag. For
                         ' "<ssidname>TextAny1</ssidname>" at index 5, the start is 15 and the
